@@ -226,7 +226,7 @@ Module FatArchive
         ExaTxt(14) = ExaTxt(5)
         ExaTxt(15) = ExaTxt(4)
 
-        Dim j As Short
+        Dim j As Integer
 
         For j = 0 To Zdata.EntryCount - 1
 
