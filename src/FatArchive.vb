@@ -132,6 +132,7 @@ Module FatArchive
             ' length. A 5-byte name therefore gives a 6-element array.
             x = 0
             Do
+                If x > UBound(Zdata.Entries(i).txt_entry) Then ReDim Preserve Zdata.Entries(i).txt_entry(x + 50)
                 Zdata.Entries(i).txt_entry(x) = mioread.ReadByte
                 x += 1
             Loop Until Zdata.Entries(i).txt_entry(x - 1) = 0
@@ -291,6 +292,7 @@ Module FatArchive
 
                     ' Packs the first four name bytes big-endian. Name bytes &H6D &H37 &H32 &H33
                     ' give &H6D373233, which equals Hash723.
+                    If Zdata.Entries(i).txt_entry.Length < 4 Then ReDim Preserve Zdata.Entries(i).txt_entry(3)
                     ze = Zdata.Entries(i).txt_entry(0)
                     ze <<= 8
                     ze += Zdata.Entries(i).txt_entry(1)

@@ -15,12 +15,12 @@ Module Struttura
         Dim Sing As String = Nothing
         Dim Q As Short
         For Q = 0 To 3
-            Sing = Hex(ExaTxt(Idx + Q))
+            Sing = Hex(ExaTxt(Idx + Q)) & Sing
             If Len(Sing) = (1 + Q * 2) Then Sing = "0" & Sing
         Next Q
         Idx = Idx + 4
         Sing = "&H" & Sing
-        Return Sing
+        Return BitConverter.ToSingle(BitConverter.GetBytes(CUInt(Sing)), 0)
     End Function
 
     ''' <summary>
@@ -59,12 +59,12 @@ Module Struttura
     End Function
 
 
-    Public Sub GEnd(ByVal Valore As Integer)
+    Public Sub GEnd(ByRef Valore As Integer)
         Dim Ctr As Short
 
         Valore = 0
         For Ctr = 0 To 3
-            Valore = Valore + ExaTxt(Idx) * (256 ^ (3 - Ctr))
+            Valore = (Valore << 8) Or ExaTxt(Idx)
             Idx = Idx + 1
         Next
     End Sub
