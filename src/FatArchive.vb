@@ -291,7 +291,7 @@ Module FatArchive
                     iFAT += 1
 
                     ' Packs the first four name bytes big-endian. Name bytes &H6D &H37 &H32 &H33
-                    ' give &H6D373233, which equals Hash723.
+                    ' give &H6D373233, which equals Prefix723.
                     If Zdata.Entries(i).txt_entry.Length < 4 Then ReDim Preserve Zdata.Entries(i).txt_entry(3)
                     ze = Zdata.Entries(i).txt_entry(0)
                     ze <<= 8
@@ -302,63 +302,63 @@ Module FatArchive
                     ze += Zdata.Entries(i).txt_entry(3)
                     If Zdata.Entries(i).txt_entry(0) = &H6D Then
                         ' For names starting with &H6D, a prefix match writes a fixed four-byte
-                        ' value in place of the packed bytes. Hash228 matches only when the name
+                        ' value in place of the packed bytes. Prefix228 matches only when the name
                         ' plus terminator is under 20 bytes.
-                        If (ze = Hash228) And (Zdata.Entries(i).txt_entry.Length < 20) Then
+                        If (ze = Prefix228) And (Zdata.Entries(i).txt_entry.Length < 20) Then
                             ExaFAT(iFAT) = &H10
                             ExaFAT(iFAT + 1) = &H9E
                             ExaFAT(iFAT + 2) = &H8
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf (ze = Hash432) Or (ze = Hash495) Then
+                        ElseIf (ze = Prefix432) Or (ze = Prefix495) Then
                             ExaFAT(iFAT) = &H90
                             ExaFAT(iFAT + 1) = &HCA
                             ExaFAT(iFAT + 2) = &H4
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf (ze = Hash222) Then
+                        ElseIf (ze = Prefix222) Then
                             ExaFAT(iFAT) = &H50
                             ExaFAT(iFAT + 1) = &H7C
                             ExaFAT(iFAT + 2) = &H1
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf (ze = Hash44) Then
+                        ElseIf (ze = Prefix44) Then
                             ExaFAT(iFAT) = &HE0
                             ExaFAT(iFAT + 1) = &H49
                             ExaFAT(iFAT + 2) = 0
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf (ze = Hash43) Then
+                        ElseIf (ze = Prefix43) Then
                             ExaFAT(iFAT) = &H90
                             ExaFAT(iFAT + 1) = &H49
                             ExaFAT(iFAT + 2) = 0
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf ze = Hash723 Then
+                        ElseIf ze = Prefix723 Then
                             ExaFAT(iFAT) = &H40
                             ExaFAT(iFAT + 1) = &H98
                             ExaFAT(iFAT + 2) = 0
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf ze = Hash726 Then
+                        ElseIf ze = Prefix726 Then
                             ExaFAT(iFAT) = &H90
                             ExaFAT(iFAT + 1) = &H40
                             ExaFAT(iFAT + 2) = 0
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf ze = Hash727 Then
+                        ElseIf ze = Prefix727 Then
                             ExaFAT(iFAT) = &H70
                             ExaFAT(iFAT + 1) = &H32
                             ExaFAT(iFAT + 2) = 0
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf ze = Hash728 Then
+                        ElseIf ze = Prefix728 Then
                             ExaFAT(iFAT) = &H50
                             ExaFAT(iFAT + 1) = &HE5
                             ExaFAT(iFAT + 2) = 0
                             ExaFAT(iFAT + 3) = 0
                             iFAT += 4
-                        ElseIf ze = Hash316 Then
+                        ElseIf ze = Prefix316 Then
                             ExaFAT(iFAT) = &HD0
                             ExaFAT(iFAT + 1) = &H68
                             ExaFAT(iFAT + 2) = 0
@@ -500,25 +500,25 @@ Module FatArchive
     ''' These are compared against the first four name bytes packed big-endian in generate_TronkFat,
     ''' not against computed hashes.
     ''' </summary>
-    Public Const Hash228 As UInteger = &H6D323238UI
-    Public Const Hash432 As UInteger = &H6D343332UI
-    Public Const Hash495 As UInteger = &H6D343935UI
-    Public Const Hash44 As UInteger = &H6D34345FUI
-    Public Const Hash43 As UInteger = &H6D34335FUI
-    Public Const Hash723 As UInteger = &H6D373233UI
-    Public Const Hash726 As UInteger = &H6D373236UI
-    Public Const Hash727 As UInteger = &H6D373237UI
-    Public Const Hash728 As UInteger = &H6D373238UI
-    Public Const Hash222 As UInteger = &H6D323232UI
-    Public Const Hash316 As UInteger = &H6D333136UI
+    Public Const Prefix228 As UInteger = &H6D323238UI
+    Public Const Prefix432 As UInteger = &H6D343332UI
+    Public Const Prefix495 As UInteger = &H6D343935UI
+    Public Const Prefix44 As UInteger = &H6D34345FUI
+    Public Const Prefix43 As UInteger = &H6D34335FUI
+    Public Const Prefix723 As UInteger = &H6D373233UI
+    Public Const Prefix726 As UInteger = &H6D373236UI
+    Public Const Prefix727 As UInteger = &H6D373237UI
+    Public Const Prefix728 As UInteger = &H6D373238UI
+    Public Const Prefix222 As UInteger = &H6D323232UI
+    Public Const Prefix316 As UInteger = &H6D333136UI
     ''' <summary>
     ''' Initial value of every name hash before any name byte is added.
     ''' </summary>
     Public Const StartHash As Integer = &H47B8A2
 
     ''' <summary>
-    ''' Holds the same four bytes, in big-endian order, as Hash723.
+    ''' Holds the same four bytes, in big-endian order, as Prefix723.
     ''' </summary>
-    Public MarkerBytes() As Byte = {&H6D, &H37, &H32, &H33}
+    Public Prefix723Bytes() As Byte = {&H6D, &H37, &H32, &H33}
 
 End Module
