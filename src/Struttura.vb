@@ -4,8 +4,8 @@
 ''' </summary>
 Module Struttura
     Public Idx As UInt32
-    Public Const NEGATIVO_INTERO = CType(&H8000S, Short)
-    Public Const NEGATIVO_ASSOLUTO = CType(&H80000000I, Integer)
+    Public Const NEGATIVO_INTERO As Short = &H8000S
+    Public Const NEGATIVO_ASSOLUTO As Integer = &H80000000I
     Public ExaTxt() As Byte
     Public iFAT As UInt32
     Public ExaFAT() As Byte
