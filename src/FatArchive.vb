@@ -266,7 +266,7 @@ Module FatArchive
 
         Dim i As Short
 
-        If (Zdata.EntryCount <> 0) And Zdata.EntryCount > 0 Then
+        If Zdata.EntryCount > 0 Then
             For i = 0 To Zdata.EntryCount - 1
 
                 ExaFAT(iFAT) = Zdata.Entries(i).hash_entry And &HFF
